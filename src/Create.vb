@@ -611,7 +611,7 @@ Module Create
                                    gfreqParL(0).sTHR, _
                                    tJitterL, _
                                    glExpType, _
-                                   Int(glElectrodeR))
+                                   Int(glElectrodeL))
                 If Len(CreateStimulus) Then
                     Exit Function
                 End If

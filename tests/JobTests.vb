@@ -60,4 +60,15 @@ Public Class JobTests
         Assert.Equal(Color.LightGreen, MainForm.lblRight.BackColor)
     End Sub
 
+    <Fact>
+    Public Sub LeftFileOfTheSecondIntervalIsMadeForTheLeftElectrode()
+        LoadExample()
+        Dim sz(3) As String
+        Assert.Equal("", CreateStimFileName(0, sz(0), sz(1), sz(2), sz(3)))
+        Assert.Equal("", CreateStimulus(0, sz(0), sz(1), sz(2), sz(3)))
+
+        Assert.EndsWith("El3#0", sz(2))
+        Assert.EndsWith(",2,3)", Saved(sz(2)))
+    End Sub
+
 End Class
