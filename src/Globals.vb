@@ -19,7 +19,7 @@ Module Globals
 
     Public glExpType As Integer
     Public glSamplingRate As Integer
-    ' µs
+    ' right-ear offset, µs
     Public glOffsetR As Integer
     Public glElectrodeL As Integer
     Public glElectrodeR As Integer
