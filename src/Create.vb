@@ -9,9 +9,6 @@ Module Create
         Dim sAmpL As Double
         Dim sAmpR As Double
 
-        Dim sTrigAmpL As Double
-        Dim sTrigAmpR As Double
-
         Dim sOnsetL As String = ""
         Dim sOnsetR As String = ""
 
@@ -285,9 +282,6 @@ Module Create
         Dim sAmpL As Double
         Dim sAmpR As Double
 
-        Dim sTrigAmpL As Double
-        Dim sTrigAmpR As Double
-
         Dim sITD As Double
         Dim sILD As Double
 
@@ -449,7 +443,6 @@ Module Create
             Dim tOnsR As Double
             Dim xTrigL As Double
             Dim tOffset As Double
-            Dim aTrapR As Double
 
             ' Same microseconds-to-samples conversion for all timing values. Example: 300000 µs at
             ' 48000 Hz gives 14400 samples.
@@ -466,8 +459,6 @@ Module Create
             xTrigL = Val(gconstExp(3).varValue) * glSamplingRate / 1e6
 
             tOffset = (CType(glOffsetR * glSamplingRate, Double)) / 1e6
-
-            Dim aFreq As Double
 
             ' Each file is made only if absent. Any failure below returns at once, before
             ' CloseStimulus and the status reset.
