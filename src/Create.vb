@@ -349,7 +349,7 @@ Module Create
             ' Random overall level in steps of 0.01 dB, uniform over [sMASlow, sMASkeyed] in
             ' hundredths. Example: mean -20 and gconstExp(4) = 4 give -2200 to -1800, so a level
             ' from -22.00 to -18.00 dB FS. Int floors, so the +1 keeps the top value reachable.
-            sMeanAmplitude = Val(CInt(Int((((sMASkeyed - sMASlow) + 1.0#) * Rnd()) + sMASlow)) / 100.0#)
+            sMeanAmplitude = CInt(Int((((sMASkeyed - sMASlow) + 1.0#) * Rnd()) + sMASlow)) / 100.0#
 
             Dim nFak As Integer
             ' Types 8 to 18 split the ILD over a factor of 2, all others over 4. Type 19 falls to
@@ -395,7 +395,7 @@ Module Create
                (glExpType = 7) Then
                 ' Types 4 to 7 draw a second, independent level for the "1" files, so the two
                 ' intervals can differ in overall level. Every other type reuses sAmpL and sAmpR.
-                sMeanAmplitude = Val(CInt(Int((((sMASkeyed - sMASlow) + 1.0#) * Rnd()) + sMASlow)) / 100.0#)
+                sMeanAmplitude = CInt(Int((((sMASkeyed - sMASlow) + 1.0#) * Rnd()) + sMASlow)) / 100.0#
                 sKeyedL = sMeanAmplitude + (sILD) / nFak
                 sKeyedR = sMeanAmplitude - (sILD) / nFak
             Else
@@ -458,7 +458,7 @@ Module Create
 
             xTrigL = Val(gconstExp(3).varValue) * glSamplingRate / 1e6
 
-            tOffset = (CType(glOffsetR * glSamplingRate, Double)) / 1e6
+            tOffset = glOffsetR * glSamplingRate / 1e6
 
             ' Each file is made only if absent. Any failure below returns at once, before
             ' CloseStimulus and the status reset.
