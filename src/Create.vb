@@ -15,8 +15,8 @@ Module Create
         Dim sITD As Double
         Dim sILD As Double
 
+        Dim sITDzero As Double
         Dim sITDhalf As Double
-        Dim sILDhalf As Double
 
         Dim szDummy As String
 
@@ -68,10 +68,10 @@ Module Create
                     nFak = 4
             End Select
 
-            sITDhalf = 0.0#
+            sITDzero = 0.0#
             ' The name carries half the ITD as entered. CreateStimulus passes the same half
             ' converted to samples.
-            sILDhalf = sITD / 2.0#
+            sITDhalf = sITD / 2.0#
 
             ' Same split as in CreateStimulus, but with the fixed mean amplitude, since the random
             ' level is not part of the name.
@@ -130,7 +130,7 @@ Module Create
             szFn0L = "Exp" & glExpType & _
             "TrM" & .Item(lRow, "TRIGGER MODE") & _
             "TaPe" & .Item(lRow, "TARGET PERIOD") & _
-            "ITD" & sITDhalf & _
+            "ITD" & sITDzero & _
             "TrA" & sAmpL & sOnsetL & _
             "TrEM" & sTrigModeL & _
             "TrF" & .Item(lRow, "TRIGGER FREQUENCY LEFT") & _
@@ -150,7 +150,7 @@ Module Create
             szFn0R = "Exp" & glExpType & _
             "TrM" & .Item(lRow, "TRIGGER MODE") & _
             "TaPe" & .Item(lRow, "TARGET PERIOD") & _
-            "ITD" & sILDhalf & _
+            "ITD" & sITDhalf & _
             "TrA" & sAmpR & sOnsetL & _
             "TrEM" & sTrigModeR & _
             "TrF" & .Item(lRow, "TRIGGER FREQUENCY RIGHT") & _
@@ -167,12 +167,12 @@ Module Create
             "JI" & .Item(lRow, "JI") & _
             "El" & glElectrodeR
 
-            ' Same swap as in CreateStimulus: the "1" left name carries sILDhalf and sAmpR, and
-            ' the "1" right name carries sITDhalf and sAmpL.
+            ' Same swap as in CreateStimulus: the "1" left name carries sITDhalf and sAmpR, and
+            ' the "1" right name carries sITDzero and sAmpL.
             szFn1L = "Exp" & glExpType & _
             "TrM" & .Item(lRow, "TRIGGER MODE") & _
             "TaPe" & .Item(lRow, "TARGET PERIOD") & _
-            "ITD" & sILDhalf & _
+            "ITD" & sITDhalf & _
             "TrA" & sAmpR & sOnsetR & _
             "TrEM" & sTrigModeL & _
             "TrF" & .Item(lRow, "TRIGGER FREQUENCY LEFT") & _
@@ -192,7 +192,7 @@ Module Create
             szFn1R = "Exp" & glExpType & _
             "TrM" & .Item(lRow, "TRIGGER MODE") & _
             "TaPe" & .Item(lRow, "TARGET PERIOD") & _
-            "ITD" & sITDhalf & _
+            "ITD" & sITDzero & _
             "TrA" & sAmpL & sOnsetR & _
             "TrEM" & sTrigModeR & _
             "TrF" & .Item(lRow, "TRIGGER FREQUENCY RIGHT") & _
@@ -285,8 +285,8 @@ Module Create
         Dim sITD As Double
         Dim sILD As Double
 
+        Dim sITDzero As Double
         Dim sITDhalf As Double
-        Dim sILDhalf As Double
 
         Dim sMeanAmplitude As Double
         Dim sMASkeyed As Double
@@ -363,10 +363,10 @@ Module Create
             End Select
 
             ' center ITD and ILD at 0 (50% rule)
-            sITDhalf = 0.0#
+            sITDzero = 0.0#
             ' Microseconds to samples. Example: ITD 500 at 48000 Hz gives 250 µs, which is 12
             ' samples.
-            sILDhalf = sITD / 2.0# * glSamplingRate / 1e6
+            sITDhalf = sITD / 2.0# * glSamplingRate / 1e6
 
             ' The ears differ by 2*ILD/nFak. Example: mean -10 and ILD 8 give L -8 / R -12 with
             ' nFak 4, or L -6 / R -14 with nFak 2.
@@ -481,7 +481,7 @@ Module Create
                 CreateStimulus = STIM.MatlabStimulus("CreateSignal", _
                                    .Item(lRow, "TRIGGER MODE"), _
                                    "[PPvecL]", _
-                                   sITDhalf, _
+                                   sITDzero, _
                                    sAmpL, _
                                    Val(.Item(lRow, "TRIGGER AMPLITUDE")), _
                                    sTrigModeL, _
@@ -531,7 +531,7 @@ Module Create
                 CreateStimulus = STIM.MatlabStimulus("CreateSignal", _
                                    .Item(lRow, "TRIGGER MODE"), _
                                    "[PPvecR]", _
-                                   sILDhalf, _
+                                   sITDhalf, _
                                    sAmpR, _
                                    Val(.Item(lRow, "TRIGGER AMPLITUDE")), _
                                    sTrigModeR, _
@@ -579,13 +579,13 @@ Module Create
                     Exit Function
                 End If
 
-                ' The "1" pair swaps sides relative to the "0" pair. The left file gets sILDhalf
-                ' and the right-side level, and the right file gets sITDhalf and the left-side
+                ' The "1" pair swaps sides relative to the "0" pair. The left file gets sITDhalf
+                ' and the right-side level, and the right file gets sITDzero and the left-side
                 ' level. The names from CreateStimFileName follow the same swap.
                 CreateStimulus = STIM.MatlabStimulus("CreateSignal", _
                                    .Item(lRow, "TRIGGER MODE"), _
                                    "[PPvecL]", _
-                                   sILDhalf, _
+                                   sITDhalf, _
                                    sKeyedR, _
                                    Val(.Item(lRow, "TRIGGER AMPLITUDE")), _
                                    sTrigModeL, _
@@ -635,7 +635,7 @@ Module Create
                 CreateStimulus = STIM.MatlabStimulus("CreateSignal", _
                                    .Item(lRow, "TRIGGER MODE"), _
                                    "[PPvecR]", _
-                                   sITDhalf, _
+                                   sITDzero, _
                                    sKeyedL, _
                                    Val(.Item(lRow, "TRIGGER AMPLITUDE")), _
                                    sTrigModeR, _
