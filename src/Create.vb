@@ -289,10 +289,10 @@ Module Create
         Dim sITDhalf As Double
 
         Dim sMeanAmplitude As Double
-        Dim sMASkeyed As Double
+        Dim sMAShigh As Double
         Dim sMASlow As Double
-        Dim sKeyedL As Double
-        Dim sKeyedR As Double
+        Dim sAmp1L As Double
+        Dim sAmp1R As Double
 
         Dim szDummy As String
 
@@ -343,13 +343,13 @@ Module Create
                     sILD = Val(.Item(lRow, "ILD"))
             End Select
 
-            sMASkeyed = 100.0# * (Val(.Item(lRow, "MEAN AMPLITUDE")) + Val(gconstExp(4).varValue) / 2.0#)
+            sMAShigh = 100.0# * (Val(.Item(lRow, "MEAN AMPLITUDE")) + Val(gconstExp(4).varValue) / 2.0#)
             sMASlow = 100.0# * (Val(.Item(lRow, "MEAN AMPLITUDE")) - Val(gconstExp(4).varValue) / 2.0#)
             Randomize()
-            ' Random overall level in steps of 0.01 dB, uniform over [sMASlow, sMASkeyed] in
+            ' Random overall level in steps of 0.01 dB, uniform over [sMASlow, sMAShigh] in
             ' hundredths. Example: mean -20 and gconstExp(4) = 4 give -2200 to -1800, so a level
             ' from -22.00 to -18.00 dB FS. Int floors, so the +1 keeps the top value reachable.
-            sMeanAmplitude = CInt(Int((((sMASkeyed - sMASlow) + 1.0#) * Rnd()) + sMASlow)) / 100.0#
+            sMeanAmplitude = CInt(Int((((sMAShigh - sMASlow) + 1.0#) * Rnd()) + sMASlow)) / 100.0#
 
             Dim nFak As Integer
             ' Types 8 to 18 split the ILD over a factor of 2, all others over 4. Type 19 falls to
@@ -395,20 +395,20 @@ Module Create
                (glExpType = 7) Then
                 ' Types 4 to 7 draw a second, independent level for the "1" files, so the two
                 ' intervals can differ in overall level. Every other type reuses sAmpL and sAmpR.
-                sMeanAmplitude = CInt(Int((((sMASkeyed - sMASlow) + 1.0#) * Rnd()) + sMASlow)) / 100.0#
-                sKeyedL = sMeanAmplitude + (sILD) / nFak
-                sKeyedR = sMeanAmplitude - (sILD) / nFak
+                sMeanAmplitude = CInt(Int((((sMAShigh - sMASlow) + 1.0#) * Rnd()) + sMASlow)) / 100.0#
+                sAmp1L = sMeanAmplitude + (sILD) / nFak
+                sAmp1R = sMeanAmplitude - (sILD) / nFak
             Else
-                sKeyedL = sAmpL
-                sKeyedR = sAmpR
+                sAmp1L = sAmpL
+                sAmp1R = sAmpR
             End If
 
             ' limitation by INT16 converter (-32768 to 32767)
-            If sKeyedL > 0.0# Then
-                sKeyedL = 0.0#
+            If sAmp1L > 0.0# Then
+                sAmp1L = 0.0#
             End If
-            If sKeyedR > 0.0# Then
-                sKeyedR = 0.0#
+            If sAmp1R > 0.0# Then
+                sAmp1R = 0.0#
             End If
 
             ' Defines PPvecL and PPvecR in the engine. This must run before the CreateSignal calls
@@ -586,7 +586,7 @@ Module Create
                                    .Item(lRow, "TRIGGER MODE"), _
                                    "[PPvecL]", _
                                    sITDhalf, _
-                                   sKeyedR, _
+                                   sAmp1R, _
                                    Val(.Item(lRow, "TRIGGER AMPLITUDE")), _
                                    sTrigModeL, _
                                    Val(.Item(lRow, "TRIGGER FREQUENCY LEFT")), _
@@ -636,7 +636,7 @@ Module Create
                                    .Item(lRow, "TRIGGER MODE"), _
                                    "[PPvecR]", _
                                    sITDzero, _
-                                   sKeyedL, _
+                                   sAmp1L, _
                                    Val(.Item(lRow, "TRIGGER AMPLITUDE")), _
                                    sTrigModeR, _
                                    Val(.Item(lRow, "TRIGGER FREQUENCY RIGHT")), _
